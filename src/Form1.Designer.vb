@@ -46,7 +46,7 @@ Partial Class Form1
         'ComboBox1
         '
         Me.ComboBox1.FormattingEnabled = True
-        Me.ComboBox1.Items.AddRange(New Object() {"Use local RS", "Use remote CSD"})
+        Me.ComboBox1.Items.AddRange(New Object() {"Use local RS", "Use remote CSD", "Use remote GPRS"})
         Me.ComboBox1.Location = New System.Drawing.Point(12, 71)
         Me.ComboBox1.Name = "ComboBox1"
         Me.ComboBox1.Size = New System.Drawing.Size(179, 21)

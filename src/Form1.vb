@@ -400,6 +400,7 @@ Public Class Form1
             PortNumber = ComNumber(I)
             ComboBox2.Items.Add(PortNumber)
         Next
+        ComboBox2.Items.Add("Work offline")
         Label3.Text = "Select Com port"
         ComboBox2.Select()
 
