@@ -41,6 +41,7 @@ Public Class RS232Tests
 
     <Fact>
     Public Sub ResultCodesAreParsed()
+        ' in long-time mode the guard time (100 x 0.3 s) raises no NO ANSWER among the codes
         Link.LongTime = True
         Assert.Equal("1 ", Answer("OK"))
         Assert.Equal("5 ", Answer("CONNECT 9600"))
