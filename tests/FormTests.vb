@@ -19,8 +19,7 @@ Public Class FormTests
         For Each Main As Form2 In Application.OpenForms.OfType(Of Form2).ToList
             Dim Link As RS232 = TryCast(Main.Tag, RS232)
             If Link IsNot Nothing Then
-                Link.PortClose()
-                WaitFor(Function() Not Link.MySerialPort.IsOpen)
+                ClosePort(Link)
             End If
             Main.Close()
         Next

@@ -13,6 +13,12 @@ Friend Module Helpers
         Loop
         Return True
     End Function
+
+    ' PortClose closes on a thread of its own: this waits until the port is closed.
+    Sub ClosePort(ByVal Link As RS232)
+        Link.PortClose()
+        WaitFor(Function() Not Link.MySerialPort.IsOpen)
+    End Sub
 End Module
 
 ' A serial line of the test's own: socat joins the port Name (listed by GetPortNames) to a far

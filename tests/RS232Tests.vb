@@ -15,8 +15,7 @@ Public Class RS232Tests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Link.PortClose()
-        WaitFor(Function() Not Link.MySerialPort.IsOpen)
+        ClosePort(Link)
         Line.Dispose()
     End Sub
 
@@ -72,8 +71,7 @@ Public Class RS232Tests
 
     <Fact>
     Public Sub SendMessageOnAClosedPortAnswersAtOnce()
-        Link.PortClose()
-        WaitFor(Function() Not Link.MySerialPort.IsOpen)
+        ClosePort(Link)
         Link.SendMessage("ATE0" & vbCr & vbLf)
         Assert.Equal("-1 NO ANSWER", NextEvent(Received1))
         Link.Direction = True
@@ -90,8 +88,7 @@ Public Class RS232Tests
 
     <Fact>
     Public Sub GuardTimeEndsInNoAnswer()
-        Link.PortClose()
-        WaitFor(Function() Not Link.MySerialPort.IsOpen)
+        ClosePort(Link)
         Link.NUTau = 100
         Link.PortOpen(FarEnd.Name, 9600)
         Link.LongTime = True
