@@ -51,7 +51,7 @@ Public Class Form1
                         End If
                     End If
                     NUString = Mid(TextBox1.Text, I, PlaceHolder - I)
-                    If Not IsNumeric(NUString) OrElse CUShort(NUString) > 255 Then
+                    If Not IsNumeric(NUString) OrElse CDbl(NUString) < 0 OrElse CDbl(NUString) > 255 Then
                         If System.Windows.Forms.MessageBox.Show("Check the IP number") = Windows.Forms.DialogResult.OK Then
                             TextBox1.Focus()
                             Exit Sub
@@ -61,7 +61,7 @@ Public Class Form1
                     j += 1
                 Loop
                 ' The port is everything after the first ":". It must be present, numeric, and fit
-                ' in 0 to 65535. CUInt is used so that values above that range can still be
+                ' in 0 to 65535. CDbl is used so that values outside that range can still be
                 ' compared.
                 PlaceHolder = InStr(1, TextBox1.Text, ":")
                 NUString = Mid(TextBox1.Text, PlaceHolder + 1)
@@ -71,7 +71,7 @@ Public Class Form1
                         Exit Sub
                     End If
                 Else
-                    If (Not IsNumeric(NUString)) OrElse CUInt(NUString) > System.UInt16.MaxValue Then
+                    If (Not IsNumeric(NUString)) OrElse CDbl(NUString) < 0 OrElse CDbl(NUString) > System.UInt16.MaxValue Then
                         If System.Windows.Forms.MessageBox.Show("Check the Port number") = Windows.Forms.DialogResult.OK Then
                             TextBox1.Focus()
                             Exit Sub

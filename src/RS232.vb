@@ -225,7 +225,7 @@ Public Class RS232
 
                 ' Removing LF leaves a CR before each line, so CR LF "OK" CR LF becomes CR "OK"
                 ' CR. This branch drops that leading CR.
-                If ((StartPos = 1) And (Len(RSInMsg) > 1)) Then
+                If (StartPos = 1) Then
                     'If first character = CR  then Shift Message one position Left
                     RSInMsg = Mid(RSInMsg, 2)
 
@@ -318,8 +318,8 @@ Public Class RS232
             Catch ex As Exception
                 Throw ex
             End Try
-            ' Unlike RestartTimer, this leaves MyCounter unchanged.
-            MyTimer.Start()         '*    Response timer started(MyTimer)
+            ' Like RestartTimer, this zeroes MyCounter, so each request gets the whole guard time.
+            RestartTimer()         '*    Response timer started(MyTimer)
             MyOutMsg = ""            '*    List reset
             Storage = ""            '*    Reset input storage
             retValue = -1
@@ -362,7 +362,9 @@ Public Class RS232
     Private Sub MyTimer_Tick(ByVal sender As System.Object, _
                              ByVal e As System.EventArgs) Handles MyTimer.Elapsed
 
-        If Len(RSInMsg) = 0 Then
+        ' In long-time mode pending partial text does not stop the count, so a line that never
+        ' ends still runs out at the guard time.
+        If Len(RSInMsg) = 0 Or MyLongTime Then
             'Guard Time
 
             If MyLongTime Then
@@ -394,11 +396,8 @@ Public Class RS232
             End If
         Else
 
-            If MyLongTime Then
-                ' Pending partial text counts as activity and restarts the guard count.
-                MyCounter = 0 'If longTime, no new msg arrived since last event generated
-
-            End If
+            ' Without long-time mode, pending partial text re-arms the timer for the rest of its line.
+            MyTimer.Start()
         End If
 
 

@@ -52,6 +52,10 @@ Public Class RS232Tests
         ' with Talk off an information line raises nothing and is carried by the next code
         Line.Write("+CSQ: 20" & vbCr & vbLf)
         Assert.Equal("1 +CSQ: 20", Answer("OK"))
+        ' a read that ends with a line's CR and the next reply's CR
+        Line.Write("+CSQ: 22" & vbCr & vbLf & vbCr & vbLf)
+        Threading.Thread.Sleep(200)
+        Assert.Equal("1 +CSQ: 22", Answer("OK"))
         Link.Talk = True
         Assert.Equal("10 +CSQ: 21", Answer("+CSQ: 21"))
         ' a line split across two reads is joined
@@ -98,5 +102,18 @@ Public Class RS232Tests
         Assert.Equal("ATE0", Line.ReadCommand())
         Assert.Equal("-1 NO ANSWER", NextEvent(Received1))
         Assert.True(Clock.ElapsedMilliseconds >= 250)
+        ' the count starts again with each command, also after the timer was stopped mid-count
+        Link.NULongWaitValue = 5
+        Link.SendMessage("ATE0" & vbCr & vbLf)
+        Threading.Thread.Sleep(300)
+        Link.EndTimer()
+        Clock.Restart()
+        Link.SendMessage("ATE0" & vbCr & vbLf)
+        Assert.Equal("-1 NO ANSWER", NextEvent(Received1))
+        Assert.True(Clock.ElapsedMilliseconds >= 450)
+        ' a reply whose line never ends still runs out
+        Link.SendMessage("ATE0" & vbCr & vbLf)
+        Line.Write(vbCr & vbLf & "CONNECT")
+        Assert.Equal("-1 NO ANSWER", NextEvent(Received1))
     End Sub
 End Class
