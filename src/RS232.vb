@@ -318,7 +318,7 @@ Public Class RS232
             Catch ex As Exception
                 Throw ex
             End Try
-            ' Like RestartTimer, this zeroes MyCounter, so each request gets the whole guard time.
+            ' RestartTimer zeroes MyCounter, so each request gets the whole guard time.
             RestartTimer()         '*    Response timer started(MyTimer)
             MyOutMsg = ""            '*    List reset
             Storage = ""            '*    Reset input storage
