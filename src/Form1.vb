@@ -245,7 +245,7 @@ Public Class Form1
                         ' the dial gets a much longer window than the echo-off reply.
                         MyCom.NULongWaitValue = 150
                         Try
-                            MyCom.SendMessage("ATD" & TextBox1.Text.ToString & vbCr & vbLf)
+                            MyCom.SendMessage("ATD" & TextBox1.Text & vbCr & vbLf)
                         Catch ex As Exception
                             ErrorMsg = "COM Port problem"
                             Invoke(New EventHandler(AddressOf ErrorHandle))
@@ -289,7 +289,7 @@ Public Class Form1
                     ConnCMD = ""
                     If value = 1 Then
                         Index += 1
-                        InterVal = InStr(TextBox1.Text.ToString, ":")
+                        InterVal = InStr(TextBox1.Text, ":")
                         ConnCMD = "AT+CIPSTART=" & Chr(34) & "TCP" & Chr(34) & "," & Chr(34) & Mid(TextBox1.Text, 1, InterVal - 1) & Chr(34) & "," & Mid(TextBox1.Text, InterVal + 1, Len(TextBox1.Text) - InterVal)
                         Try
                             MyCom.SendMessage(ConnCMD & vbCr & vbLf)
@@ -396,9 +396,7 @@ Public Class Form1
         Dim ComNumber() As String = System.IO.Ports.SerialPort.GetPortNames
         'Search for available Com ports and load them to combo box
         For I As Integer = 0 To ComNumber.Length - 1
-            Dim PortNumber As String
-            PortNumber = ComNumber(I)
-            ComboBox2.Items.Add(PortNumber)
+            ComboBox2.Items.Add(ComNumber(I))
         Next
         ComboBox2.Items.Add("Work offline")
         Label3.Text = "Select Com port"
