@@ -280,7 +280,7 @@ Public Class Form1
         End If
         If ConnType = 2 Then
             Dim ConnCMD As String
-            Dim InterVal As UShort
+            Dim ColonPos As UShort
             ' The GPRS exchange has three steps: the reply to ATE0, the acknowledgement of
             ' CIPSTART, and then the connection result. Each accepted reply moves Index forward by
             ' one.
@@ -289,8 +289,8 @@ Public Class Form1
                     ConnCMD = ""
                     If value = 1 Then
                         Index += 1
-                        InterVal = InStr(TextBox1.Text, ":")
-                        ConnCMD = "AT+CIPSTART=" & Chr(34) & "TCP" & Chr(34) & "," & Chr(34) & Mid(TextBox1.Text, 1, InterVal - 1) & Chr(34) & "," & Mid(TextBox1.Text, InterVal + 1, Len(TextBox1.Text) - InterVal)
+                        ColonPos = InStr(TextBox1.Text, ":")
+                        ConnCMD = "AT+CIPSTART=" & Chr(34) & "TCP" & Chr(34) & "," & Chr(34) & Mid(TextBox1.Text, 1, ColonPos - 1) & Chr(34) & "," & Mid(TextBox1.Text, ColonPos + 1, Len(TextBox1.Text) - ColonPos)
                         Try
                             MyCom.SendMessage(ConnCMD & vbCr & vbLf)
                         Catch ex As Exception
