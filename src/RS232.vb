@@ -173,7 +173,7 @@ Public Class RS232
         Try
             With MySerialPort      '*    Configure COM Port
                 .PortName = Name
-                .BaudRate = BRset.ToString  '* MEAS.9600 AT.19200
+                .BaudRate = BRset  '* MEAS.9600 AT.19200
                 .Parity = Parity.None
                 .DataBits = 8
                 .StopBits = StopBits.One
@@ -195,7 +195,6 @@ Public Class RS232
                                           Handles MySerialPort.DataReceived
 
 
-        Dim InMsg As String
         Dim StartPos As Integer = 0
 
         'To clear buffers into string
@@ -314,7 +313,7 @@ Public Class RS232
 
         If MySerialPort.IsOpen Then
             Try
-                MySerialPort.Write((MyOutMsg))       '*    Send the request
+                MySerialPort.Write(MyOutMsg)       '*    Send the request
             Catch ex As Exception
                 Throw ex
             End Try
