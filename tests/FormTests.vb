@@ -115,6 +115,9 @@ Public Class CancelTests
             Assert.Equal("ATE0", Line.ReadCommand())
             Line.Write("OK" & vbCr & vbLf)
             Assert.Equal(Dial, Line.ReadCommand())
+            ' Cancel comes once the dial is sent and its guard time started, as when a person
+            ' presses it; between the two it would leave that timer running
+            Threading.Thread.Sleep(200)
             Connection.Button2.PerformClick()
             Assert.Equal(HangUp, Line.ReadCommand())
             Assert.False(Connection.ComboBox1.Visible)
